@@ -25,8 +25,8 @@ Public Class ProgramTests
         Directory.Delete(Home, True)
     End Sub
 
-    Private Shared Function Subjects(location As StoreLocation) As List(Of String)
-        Dim store As New X509Store(StoreName.Root, location)
+    Private Shared Function MachineSubjects() As List(Of String)
+        Dim store As New X509Store(StoreName.Root, StoreLocation.LocalMachine)
         store.Open(OpenFlags.ReadOnly)
         Dim names = store.Certificates.Cast(Of X509Certificate2).Select(Function(c) c.SubjectName.Name).ToList()
         store.Close()
@@ -60,7 +60,7 @@ Public Class ProgramTests
     End Function
 
     Private Shared Sub AssertInMachineStore(expected As String(), Optional absent As String() = Nothing)
-        Dim names = Subjects(StoreLocation.LocalMachine)
+        Dim names = MachineSubjects()
         For Each s In expected
             Assert.Contains(s, names)
         Next
@@ -107,7 +107,7 @@ Public Class ProgramTests
         Loop Until line Is Nothing OrElse line = "Za dodavanje certifikate pritisnite tipku ENTER"
         Assert.NotNull(line)
         Assert.False(p.WaitForExit(500))
-        Assert.DoesNotContain(RDC, Subjects(StoreLocation.LocalMachine))
+        Assert.DoesNotContain(RDC, MachineSubjects())
 
         p.StandardInput.WriteLine()
         p.StandardInput.WriteLine()
