@@ -85,7 +85,7 @@ Module Program
         If argm.Length = 0 Then
             If AllCertificatesInstaled = False Then
                 Console.WriteLine("Za dodavanje certifikate pritisnite tipku ENTER")
-                Console.Read()
+                Console.ReadLine()
             Else
                 Console.WriteLine("Za izlazak pritisnite tipku ENTER")
                 Console.Read()

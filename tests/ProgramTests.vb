@@ -109,12 +109,18 @@ Public Class ProgramTests
         Assert.False(p.WaitForExit(500))
         Assert.DoesNotContain(RDC, MachineSubjects())
 
-        p.StandardInput.WriteLine()
-        p.StandardInput.WriteLine()
-        Dim rest = p.StandardOutput.ReadToEnd()
-        p.WaitForExit()
-        Assert.Contains("Za izlazak pritisnite tipku ENTER", rest)
+        ' ENTER as a Windows console sends it: CR LF. The exit prompt must still wait.
+        p.StandardInput.Write(vbCrLf)
+        p.StandardInput.Flush()
+        Do
+            line = p.StandardOutput.ReadLine()
+        Loop Until line Is Nothing OrElse line = "Za izlazak pritisnite tipku ENTER"
+        Assert.NotNull(line)
+        Assert.False(p.WaitForExit(500))
         AssertInMachineStore(Production)
+
+        p.StandardInput.WriteLine()
+        p.WaitForExit()
     End Sub
 
     ' Arguments are joined, "<SPACE>" becomes a space, and only exactly "0" selects the demo set.
